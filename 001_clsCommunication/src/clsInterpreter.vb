@@ -49,7 +49,7 @@ Public Class clsInterpreter
             strCommand = Replace(strCommand, vbCrLf, "")
 
             'Parse Command Arguements
-            Dim myCommandString() As String = strCommand.Split(" ")
+            Dim myCommandString() As String = Split(strCommand, " ")
             Dim mainCommand As String = UCase(myCommandString(0))
 
 
@@ -58,7 +58,7 @@ Public Class clsInterpreter
                     comLink.myTCPClient(intIndex).sendData(strCommand)
                 Case "SAY"
                     Dim strSay As String
-                    strSay = comLink.myTCPClient(intIndex).Character.Name & " says, " & """" & Join(myCommandString, " ") & """." & vbCr
+                    strSay = comLink.myTCPClient(intIndex).Character.Name & " says, " & """" & Join(myCommandString.Skip(1).ToArray(), " ") & """." & vbCr
                     comLink.myTCPClient(intIndex).sendData(strSay)
                 Case "ATTACK"
                 Case "FLY"
@@ -112,7 +112,7 @@ Public Class clsInterpreter
         strCommand = Replace(strCommand, vbCrLf, "")
 
         'Parse Command Arguements
-        Dim myCommandString() As String = strCommand.Split(" ")
+        Dim myCommandString() As String = Split(strCommand, " ")
         Dim mainCommand As String
 
         'The person is logging in.
@@ -182,6 +182,9 @@ Public Class clsInterpreter
                     comLink.myTCPClient(intIndex).Character.Weight = Val(Trim(strCommand))
                     comLink.myTCPClient(intIndex).Status = clsNode.StatusType.Logging_In_New_Creating
                     comLink.myTCPClient(intIndex).sendData(strPromptNewCharacterCreating)
+                    With comLink.myTCPClient(intIndex).Character
+                        comLink.myDB.AddCharacter(New Object() {.Name, .Password, .Age, .Gender, .Height, .Weight, .Description})
+                    End With
                 End If
             Case clsNode.StatusType.Logging_In_New_Race
                 comLink.myTCPClient(intIndex).Character.Race.Name = CType(UCase(Trim(strCommand)), Integer)

@@ -29,6 +29,9 @@ Public Class clsListener
         myInterpreter.StopInterpreting()
         myTCPListener.Stop()
         thdListening.Abort()
+        For Each myNode As clsNode In myTCPClient
+            If Not myNode Is Nothing AndAlso myNode.Status <> clsNode.StatusType.Disconnected Then myNode.closeConnection()
+        Next
     End Sub
 
     Private Sub threadListening()
