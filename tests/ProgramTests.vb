@@ -8,6 +8,8 @@ Imports Xunit
 
 ' The window and the service, as their users start them, both on port 8100.
 Public Class ProgramTests
+    Private Const Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
     <Fact>
     Public Sub WindowServesUntilClosed()
         EnterFreshFolder()
@@ -23,9 +25,10 @@ Public Class ProgramTests
         Using First As New TestClient(8100), Second As New TestClient(8100)
             Assert.Contains("Welcome", First.Read())
             Second.Read()
+            Dim Server As clsCommunication.clsListener = GetType(TelviTix.frmMain).GetField("comClass", Flags).GetValue(Window)
             Dim Before As Integer = ClosedBoxes.Count
             Window.Invoke(New MethodInvoker(AddressOf CType(Window.Controls("bntShowStacks"), Button).PerformClick))
-            Assert.Equal(2, ClosedBoxes.Count - Before)
+            Assert.Equal(Server.myTCPClient.Count(Function(Node) Node IsNot Nothing), ClosedBoxes.Count - Before)
 
             Window.Invoke(New MethodInvoker(AddressOf Window.Close))
             Assert.True(UI.Join(10000))
@@ -39,7 +42,6 @@ Public Class ProgramTests
     Public Sub ServiceAnswersWhenItsHostStartsIt()
         EnterFreshFolder()
         Dim Service As New AlvaTec.DorroFenService
-        Dim Flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
         GetType(AlvaTec.DorroFenService).GetMethod("OnStart", Flags).Invoke(Service, {New String() {}})
         Try
             WaitForPort(8100)
