@@ -22,5 +22,12 @@ Public Class DatabaseTests
         Dim Admin As New clsCharacter With {.Name = "Admin"}
         DB.LoadCharacter(Admin)
         Assert.Equal({"100", "M", "10' 2""", "250"}, {CStr(Admin.Age), Admin.Gender, Admin.Height, CStr(Admin.Weight)})
+
+        DB.AddCharacter(New Object() {"Zed", "secret", 30, "M", "6 FT", 180, "Tall"})
+        DB.AddAudit("Zed", "127.0.0.1")
+        Dim Reopened As New clsDatabase With {.DBFile = "Game.xml"}
+        Reopened.InitDB()
+        Assert.True(Reopened.ValidatePass("Zed", "secret"))
+        Assert.Contains("<IP>127.0.0.1</IP>", File.ReadAllText("Game.xml"))
     End Sub
 End Class

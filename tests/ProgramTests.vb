@@ -49,8 +49,9 @@ Public Class ProgramTests
                 Assert.Contains("Welcome to the DorroFen Test Server", Client.Read())
             End Using
         Finally
-            CType(GetType(AlvaTec.DorroFenService).GetField("comClass", Flags).GetValue(Service), clsCommunication.clsListener).StopListening()
+            GetType(AlvaTec.DorroFenService).GetMethod("OnStop", Flags).Invoke(Service, Nothing)
         End Try
+        Assert.Throws(Of SocketException)(Function() New TcpClient("127.0.0.1", 8100))
     End Sub
 
     <Fact>

@@ -29,6 +29,12 @@ Public Class ServerTests
 
     <Fact>
     Public Sub LogInRightAndWrong()
+        Dim Dropped As New TestClient(Port)
+        Dropped.Read()
+        Dropped.Connection.LingerState = New Net.Sockets.LingerOption(True, 0)
+        Dropped.Connection.Client.Close()
+        Threading.Thread.Sleep(500)
+        Assert.Equal(clsNode.StatusType.Disconnected, Server.myTCPClient(0).Status)
         Using Client As TestClient = LogIn("Admin", "password")
         End Using
         Using Client As New TestClient(Port)

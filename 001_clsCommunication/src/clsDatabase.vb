@@ -138,6 +138,7 @@ Public Class clsDatabase
         NewRow("IP") = IP
         NewRow("DateTime") = DateTime.Now.ToString
         DorroFenDB.Tables("LoginAudit").Rows.Add(NewRow)
+        DorroFenDB.WriteXml(DBFile)
     End Sub
 
     Public Sub AddCharacter(ByVal CharacterInfo() As Object)
@@ -164,6 +165,7 @@ Public Class clsDatabase
         NewRow("CharacterWeight") = CharacterInfo(5)
         NewRow("CharacterBio") = CharacterInfo(6)
         DorroFenDB.Tables("CharacterData").Rows.Add(NewRow)
+        DorroFenDB.WriteXml(DBFile)
     End Sub
 
     Public Function ValidatePass(ByVal CharacterName As String, ByVal CharacterPass As String) As Boolean

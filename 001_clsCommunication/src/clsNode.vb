@@ -51,8 +51,9 @@ Public Class clsNode
 
             Catch ex As Exception
                 Console.WriteLine(ex.ToString)
-                If ex.GetType Is myException.GetType Then
-                    'Disconnect given no data
+                If ex.GetType Is myException.GetType OrElse TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is InvalidOperationException Then
+                    'Disconnect given no data, or a dropped connection
+                    myConnection.Close()
                     Status = StatusType.Disconnected
                     Exit While
                 End If

@@ -64,10 +64,10 @@ Public Class DorroFenService
     End Sub
 
     ''' <summary>
-    ''' End terminates the whole process at once, which also takes down the listener.
+    ''' Stopping the listener ends its threads and clients, so the process ends once the host is done.
     ''' </summary>
     Protected Overrides Sub OnStop()
-        End
+        comClass.StopListening()
     End Sub
 #End Region
 End Class
