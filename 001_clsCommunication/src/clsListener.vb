@@ -27,8 +27,8 @@ Public Class clsListener
 
     Public Sub StopListening()
         myInterpreter.StopInterpreting()
-        myTCPListener.Stop()
         thdListening.Abort()
+        myTCPListener.Stop()
         For Each myNode As clsNode In myTCPClient
             If Not myNode Is Nothing AndAlso myNode.Status <> clsNode.StatusType.Disconnected Then myNode.closeConnection()
         Next
