@@ -42,11 +42,9 @@ Public Class clsListener
                 Dim UpperBound As Long = myTCPClient.GetUpperBound(0)
                 Dim LowerBound As Long = myTCPClient.GetLowerBound(0)
                 Dim Spot As Long = -1
-                Dim tempInt As Byte
 
                 For t = LowerBound To UpperBound - 1
-                    tempInt = myTCPClient(t).Status
-                    If tempInt = 0 Then
+                    If myTCPClient(t).Status = clsNode.StatusType.Disconnected Then
                         Spot = t
                         Exit For
                     End If
