@@ -26,7 +26,6 @@ Public Class clsNode
     End Function
 
     Private Sub threadHandling()
-        Dim myException As New System.OverflowException
         Dim thisByte As Byte
         While True
             Try
@@ -51,7 +50,7 @@ Public Class clsNode
 
             Catch ex As Exception
                 Console.WriteLine(ex.ToString)
-                If ex.GetType Is myException.GetType OrElse TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is InvalidOperationException Then
+                If TypeOf ex Is OverflowException OrElse TypeOf ex Is System.IO.IOException OrElse TypeOf ex Is InvalidOperationException Then
                     'Disconnect given no data, or a dropped connection
                     myConnection.Close()
                     Status = StatusType.Disconnected
